@@ -94,7 +94,7 @@ Public Class TcpIpInformationCommand
 		Dim tb As New DeviceProgrammer.Core.ValidatorTextBox
 		' Ports are stored as five decimal digits, so longer input would not fit the slot.
 		tb.MaxLength = 5
-		tb.ParamType = DeviceProgrammer.Core.Definitions.ParamType.Value
+		tb.ParamType = DeviceProgrammer.Core.Definitions.ParamType.NumChar
 
 		Return tb
 	End Function
