@@ -363,7 +363,7 @@ Public NotInheritable Class ProductManager
     Dim versions = products(name)
     Dim baseName As String
     Dim paramSetName As String
-    Dim paramSets As Integer
+    Dim paramSets As Integer = 1
     Dim names() As String = Nothing
     'Find the current control it matches.
     Dim currentDef As ProductDef = Nothing

@@ -33,6 +33,11 @@ Public Class ValidatorTextBox
     ''' </summary>
     Private errorMessage As String
 
+    Public Sub New()
+        ' Sets the handlers of the default ParamType, which the setter never sees change.
+        UpdateValidationHandlers()
+    End Sub
+
     Private _paramType As ParamType
     ''' <summary>
     ''' Setting a different value rebuilds the handlers and re-checks any existing text before

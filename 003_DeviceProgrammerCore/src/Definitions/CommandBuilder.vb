@@ -412,7 +412,7 @@ Namespace Definitions
             If param.Minimum > 0 Then
                 ' Establish the minimum value for readable values.
                 _typeConGen.Emit(OpCodes.Ldarg_0)
-                _typeConGen.Emit(OpCodes.Ldc_I4, CInt(param.Minimum / Math.Pow(10, param.Scale)))
+                _typeConGen.Emit(OpCodes.Ldc_I4, param.Minimum)
                 _typeConGen.Emit(OpCodes.Ldc_I4, index)
                 ' The byte-order flag recorded while building the setter is pushed again, so the
                 ' call keeps the (value, index, order) argument order of SetUShort and
@@ -509,8 +509,8 @@ Namespace Definitions
                 Dim okCheck As Label = gen.DefineLabel
                 ' A True result skips the throw, and the value is written only after it passes.
                 gen.Emit(OpCodes.Brtrue, okCheck)
-                gen.Emit(OpCodes.Ldstr, "value")
                 gen.Emit(OpCodes.Ldstr, message)
+                gen.Emit(OpCodes.Ldstr, "value")
                 gen.Emit(OpCodes.Newobj, GetType(ArgumentException).GetConstructor(New Type() {GetType(String), GetType(String)}))
                 gen.Emit(OpCodes.Throw)
                 gen.MarkLabel(okCheck)
