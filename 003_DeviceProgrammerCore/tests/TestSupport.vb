@@ -1,3 +1,5 @@
+Imports System.Threading
+
 ' The product manager is one instance for the whole run, so the tests run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -22,3 +24,50 @@ Public Module Shipped
         Return ProductManager.Instance.CurrentProduct
     End Function
 End Module
+
+''' <summary>
+''' A socat pty pair in a folder of its own, with the device stand-in on its far end unless told
+''' otherwise. The program side is Port.
+''' </summary>
+Public NotInheritable Class DevicePorts
+    Implements IDisposable
+
+    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "dp-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly processes As New List(Of Process)
+    Public ReadOnly Port As String = Path.Combine(dir, "port")
+    Public ReadOnly DevicePort As String = Path.Combine(dir, "device")
+
+    Public Sub New()
+        Me.New(True)
+    End Sub
+
+    Friend Sub New(ByVal withStandIn As Boolean)
+        Directory.CreateDirectory(dir)
+        Start("socat", String.Format("pty,raw,echo=0,link={0} pty,raw,echo=0,link={1}", Port, DevicePort))
+        Dim deadline As Date = Date.Now.AddSeconds(10)
+        While Not (File.Exists(Port) AndAlso File.Exists(DevicePort)) AndAlso Date.Now < deadline
+            Thread.Sleep(20)
+        End While
+        If Not withStandIn Then Return
+
+        Dim ready As New ManualResetEventSlim()
+        Dim standIn As Process = Start("mono", String.Format("""{0}"" ""{1}""", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DeviceStandIn.exe"), DevicePort))
+        AddHandler standIn.OutputDataReceived, Sub(sender, e) ready.Set()
+        standIn.BeginOutputReadLine()
+        Assert.True(ready.Wait(20000), "the device stand-in did not start")
+    End Sub
+
+    Private Function Start(ByVal fileName As String, ByVal arguments As String) As Process
+        Dim p As Process = Process.Start(New ProcessStartInfo(fileName, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        processes.Add(p)
+        Return p
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each p As Process In processes
+            If Not p.HasExited Then p.Kill()
+            p.WaitForExit()
+        Next
+        Directory.Delete(dir, True)
+    End Sub
+End Class
