@@ -23,27 +23,6 @@ Public Class DeviceProgrammerTests
     End Sub
 
     ''' <summary>
-    ''' Starts a job, runs the given steps meanwhile and waits for the job's completion.
-    ''' </summary>
-    Private Function RunToEnd(ByVal job As Action, ByVal ParamArray meanwhile() As Action) As ProgrammingCompletedEventArgs
-        Dim done As New ManualResetEventSlim()
-        Dim result As ProgrammingCompletedEventArgs = Nothing
-        Dim handler As EventHandler(Of ProgrammingCompletedEventArgs) = Sub(sender, e)
-                                                                           result = e
-                                                                           done.Set()
-                                                                       End Sub
-        AddHandler programmer.ProgrammingCompleted, handler
-        SynchronizationContext.SetSynchronizationContext(Nothing)
-        job()
-        For Each stepAction As Action In meanwhile
-            stepAction()
-        Next
-        Assert.True(done.Wait(30000), "the job did not complete")
-        RemoveHandler programmer.ProgrammingCompleted, handler
-        Return result
-    End Function
-
-    ''' <summary>
     ''' Runs FindDevice outside xunit's context, which would wait for the operation that FindDevice
     ''' starts and never ends, and returns what InquiryCompleted reported.
     ''' </summary>
@@ -90,16 +69,16 @@ Public Class DeviceProgrammerTests
         CObj(product.ElementAt(1)).Gain = 40
         CObj(product.ElementAt(2)).Owner = "Smith"
 
-        Dim written As ProgrammingCompletedEventArgs = RunToEnd(Sub() programmer.WriteDeviceSettings(product))
+        Dim written As ProgrammingCompletedEventArgs = RunToEnd(programmer, Sub() programmer.WriteDeviceSettings(product))
         Dim fresh As Product = SelectProduct("SB-200", 2, 0)
-        Dim read As ProgrammingCompletedEventArgs = RunToEnd(Sub() programmer.ReadDeviceSettings(fresh))
+        Dim read As ProgrammingCompletedEventArgs = RunToEnd(programmer, Sub() programmer.ReadDeviceSettings(fresh))
 
         Assert.Equal({False, False, True}, {written.Error IsNot Nothing, written.WasRead, read.WasRead})
         Assert.Null(read.Error)
         Assert.Equal(DataOf(product), DataOf(fresh))
         SyncLock progress
-            Assert.Contains(progress, Function(p) p.Message = "Writing  Channel (command 1 of 3)" AndAlso p.ProgressPercentage = 33)
-            Assert.Contains(progress, Function(p) p.Message = "Reading  Unit (command 3 of 3)" AndAlso p.ProgressPercentage = 100)
+            Assert.Contains(progress, Function(p) p.Message = "Writing  Channel (command 1 of 4)" AndAlso p.ProgressPercentage = 25)
+            Assert.Contains(progress, Function(p) p.Message = "Reading  TcpIpInformationCommand (command 4 of 4)" AndAlso p.ProgressPercentage = 100)
         End SyncLock
     End Sub
 
@@ -109,8 +88,8 @@ Public Class DeviceProgrammerTests
         CObj(unit).Owner = "Jones"
         Dim freshUnit As Command = SelectProduct("SB-200", 2, 0).ElementAt(2)
 
-        Assert.Null(RunToEnd(Sub() programmer.WriteCommand(unit)).Error)
-        Assert.Null(RunToEnd(Sub() programmer.ReadCommand(freshUnit)).Error)
+        Assert.Null(RunToEnd(programmer, Sub() programmer.WriteCommand(unit)).Error)
+        Assert.Null(RunToEnd(programmer, Sub() programmer.ReadCommand(freshUnit)).Error)
 
         Assert.Equal("Jones", CObj(freshUnit).Owner)
     End Sub
@@ -132,11 +111,11 @@ Public Class DeviceProgrammerTests
         Dim version As New FirmwareVersionCommand()
         Using silent As New DevicePorts(False), unit As New FileStream(silent.DevicePort, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1)
             programmer.Port = silent.Port
-            Dim cancelled As ProgrammingCompletedEventArgs = RunToEnd(Sub() programmer.ReadCommand(version),
+            Dim cancelled As ProgrammingCompletedEventArgs = RunToEnd(programmer, Sub() programmer.ReadCommand(version),
                                                                       Sub() Assert.Throws(Of InvalidOperationException)(Sub() programmer.ReadCommand(version)),
                                                                       Sub() Thread.Sleep(300),
                                                                       Sub() programmer.CancelOperation())
-            Dim again As ProgrammingCompletedEventArgs = RunToEnd(Sub() programmer.ReadCommand(version),
+            Dim again As ProgrammingCompletedEventArgs = RunToEnd(programmer, Sub() programmer.ReadCommand(version),
                                                                   Sub() Answer(unit, New Packet() With {.Command = &H39, .Data = {4, 2}}.GetBytes()))
 
             Assert.True(cancelled.Cancelled)
@@ -156,7 +135,7 @@ Public Class DeviceProgrammerTests
         Using silent As New DevicePorts(False), unit As New FileStream(silent.DevicePort, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1)
             programmer.Port = silent.Port
 
-            Dim result As ProgrammingCompletedEventArgs = RunToEnd(Sub() programmer.ReadCommand(version),
+            Dim result As ProgrammingCompletedEventArgs = RunToEnd(programmer, Sub() programmer.ReadCommand(version),
                                                                    Sub() requests.Add(Answer(unit, corrupt)),
                                                                    Sub() requests.Add(Answer(unit, reply)))
 

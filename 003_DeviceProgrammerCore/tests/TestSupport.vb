@@ -1,10 +1,12 @@
 Imports System.Threading
+Imports DeviceProgrammer.Core.DeviceIO
 
 ' The product manager is one instance for the whole run, so the tests run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' The product files shipped with the program, loaded once: the id list refuses to load twice.
+''' Helpers the tests share: the product files shipped with the program, loaded once (the id list
+''' refuses to load twice), and running a device job to its end.
 ''' </summary>
 Public Module Shipped
     Public ReadOnly ProductsDir As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Products")
@@ -17,6 +19,27 @@ Public Module Shipped
             loaded = True
         End If
         Return ProductManager.Instance
+    End Function
+
+    ''' <summary>
+    ''' Starts a job, runs the given steps meanwhile and waits for the job's completion.
+    ''' </summary>
+    Public Function RunToEnd(ByVal programmer As DeviceIO.DeviceProgrammer, ByVal job As Action, ByVal ParamArray meanwhile() As Action) As ProgrammingCompletedEventArgs
+        Dim done As New ManualResetEventSlim()
+        Dim result As ProgrammingCompletedEventArgs = Nothing
+        Dim handler As EventHandler(Of ProgrammingCompletedEventArgs) = Sub(sender, e)
+                                                                           result = e
+                                                                           done.Set()
+                                                                       End Sub
+        AddHandler programmer.ProgrammingCompleted, handler
+        SynchronizationContext.SetSynchronizationContext(Nothing)
+        job()
+        For Each stepAction As Action In meanwhile
+            stepAction()
+        Next
+        Assert.True(done.Wait(30000), "the job did not complete")
+        RemoveHandler programmer.ProgrammingCompleted, handler
+        Return result
     End Function
 
     Public Function SelectProduct(ByVal name As String, ByVal major As Integer, ByVal minor As Integer) As Product
