@@ -39,9 +39,9 @@ Public Class NetworkCommandTests
     <Fact>
     Public Sub SelectingTheNewerVersion_MakesTheBoxesOfTheNetworkCommand_AndValuesMoveBothWays()
         Dim product As Product = SelectProduct("SB-200", 2, 0)
-        Dim boxes() As Control = pm.SecondaryInputControls.Skip(6).ToArray()
+        Dim boxes() As Control = pm.SecondaryInputControls.Skip(5).ToArray()
 
-        Assert.Equal({"Local IP", "Remote IP", "Gateway", "Subnet Mask", "Local Port", "Remote Port"}, pm.SecondaryLabels.Skip(6).Select(Function(l) l.Text))
+        Assert.Equal({"Local IP", "Remote IP", "Gateway", "Subnet Mask", "Local Port", "Remote Port"}, pm.SecondaryLabels.Skip(5).Select(Function(l) l.Text))
         Assert.Equal(4, boxes.Take(4).OfType(Of IPAddressTextBox)().Count())
         Assert.Equal(2, boxes.Skip(4).OfType(Of ValidatorTextBox)().Count())
         Dim typed() As String = {" 192.168.001.010", "10.0.0.2", "10.0.0.1", "255.255.255.0", "8080", "502"}
@@ -61,7 +61,7 @@ Public Class NetworkCommandTests
     <Fact>
     Public Sub AnAddressOrPortThatDoesNotParse_FailsValidation_AndThePortBoxTakesDigitsOnly()
         Dim product As Product = SelectProduct("SB-200", 2, 0)
-        Dim boxes() As Control = pm.SecondaryInputControls.Skip(6).ToArray()
+        Dim boxes() As Control = pm.SecondaryInputControls.Skip(5).ToArray()
         Dim message As String = Nothing
 
         boxes(0).Text = "10.0.x.1"

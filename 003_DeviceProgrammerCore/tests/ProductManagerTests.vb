@@ -34,8 +34,8 @@ Public Class ProductManagerTests
         Assert.Equal({GetType(ValidatorTextBox), GetType(ComboBox), GetType(CheckedListBox), GetType(CheckBox), GetType(ValidatorTextBox)},
                      pm.PrimaryInputControls.Select(Function(c) c.GetType()))
         Assert.Equal({"Off", "Low", "High"}, DirectCast(pm.PrimaryInputControls(1), ComboBox).Items.Cast(Of String)())
-        Assert.Equal({"Address", "Owner", "Band", "Code", "Key", "Note"}, pm.SecondaryLabels.Select(Function(l) l.Text))
-        Assert.Equal({2, 6, 1, 4, 4, 10}, pm.SecondaryInputControls.Select(Function(c) DirectCast(c, TextBox).MaxLength))
+        Assert.Equal({"Address", "Owner", "Code", "Key", "Note"}, pm.SecondaryLabels.Select(Function(l) l.Text))
+        Assert.Equal({2, 6, 4, 4, 10}, pm.SecondaryInputControls.Select(Function(c) DirectCast(c, TextBox).MaxLength))
     End Sub
 
     <Fact>

@@ -16,7 +16,7 @@ Public Class ProductTests
         DirectCast(primary(3), CheckBox).Checked = True
         primary(4).Text = "Left1"
         product.UpdateCommands(primary, paramSet)
-        Dim values() As String = {"1f", "Smith", "Q", "42", "BEEF", "Hi there"}
+        Dim values() As String = {"1f", "Smith", "42", "BEEF", "Hi there"}
         For i As Integer = 0 To values.Length - 1
             pm.SecondaryInputControls(i).Text = values(i)
         Next
@@ -56,7 +56,7 @@ Public Class ProductTests
             ctl.Text = ""
         Next
         product.UpdateControls(pm.SecondaryInputControls)
-        Assert.Equal({"1F", "Smith", "Q", "0042", "BEEF", "Hi there"}, pm.SecondaryInputControls.Select(Function(c) c.Text))
+        Assert.Equal({"1F", "Smith", "0042", "BEEF", "Hi there"}, pm.SecondaryInputControls.Select(Function(c) c.Text))
     End Sub
 
     <Fact>
