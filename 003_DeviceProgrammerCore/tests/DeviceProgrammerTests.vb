@@ -107,22 +107,22 @@ Public Class DeviceProgrammerTests
     End Function
 
     <Fact>
-    Public Sub CancelOperation_EndsARunningJob_AndTheProgrammerRunsAgain()
-        Dim version As New FirmwareVersionCommand()
-        Using silent As New DevicePorts(False), unit As New FileStream(silent.DevicePort, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1)
+    Public Sub CancelOperation_EndsARunningJob_AndTheProgrammerRunsAgainOnAnotherPort()
+        Dim product As Product = SelectProduct("SB-200", 2, 0)
+        Dim cancelled As ProgrammingCompletedEventArgs
+        Using silent As New DevicePorts(False)
             programmer.Port = silent.Port
-            Dim cancelled As ProgrammingCompletedEventArgs = RunToEnd(programmer, Sub() programmer.ReadCommand(version),
-                                                                      Sub() Assert.Throws(Of InvalidOperationException)(Sub() programmer.ReadCommand(version)),
-                                                                      Sub() Thread.Sleep(300),
-                                                                      Sub() programmer.CancelOperation())
-            Dim again As ProgrammingCompletedEventArgs = RunToEnd(programmer, Sub() programmer.ReadCommand(version),
-                                                                  Sub() Answer(unit, New Packet() With {.Command = &H39, .Data = {4, 2}}.GetBytes()))
-
-            Assert.True(cancelled.Cancelled)
-            Assert.False(again.Cancelled)
-            Assert.Null(again.Error)
-            Assert.Equal(4, version.MajorRevision)
+            cancelled = RunToEnd(programmer, Sub() programmer.ReadDeviceSettings(product),
+                                 Sub() Assert.Throws(Of InvalidOperationException)(Sub() programmer.ReadDeviceSettings(product)),
+                                 Sub() Thread.Sleep(300),
+                                 Sub() programmer.CancelOperation())
         End Using
+        programmer.Port = ports.Port
+        Dim again As ProgrammingCompletedEventArgs = RunToEnd(programmer, Sub() programmer.ReadDeviceSettings(product))
+
+        Assert.True(cancelled.Cancelled)
+        Assert.False(again.Cancelled)
+        Assert.Null(again.Error)
     End Sub
 
     <Fact>

@@ -196,7 +196,7 @@ Namespace DeviceIO
                     End SyncLock
                 End If
 
-                If Not valid Then
+                If Not valid AndAlso Not Me.IsCancelled Then
                     tries += 1
                     SyncLock Me.sp
                         Me.EnsurePortOpen()
