@@ -36,10 +36,6 @@ Public Class DeviceProgrammerTests
         Return found
     End Function
 
-    Private Shared Function DataOf(ByVal product As Product) As Byte()()
-        Return product.Select(Function(c) DirectCast(c.Data.Clone(), Byte())).ToArray()
-    End Function
-
     <Fact>
     Public Sub FindDevice_ReportsTheUnitAndRemembersItsProduct()
         Dim pm As ProductManager = Manager()

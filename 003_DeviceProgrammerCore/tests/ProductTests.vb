@@ -31,10 +31,6 @@ Public Class ProductTests
         Return product.ElementAt(index)
     End Function
 
-    Private Shared Function DataOf(ByVal product As Product) As Byte()()
-        Return product.Select(Function(c) DirectCast(c.Data.Clone(), Byte())).ToArray()
-    End Function
-
     <Fact>
     Public Sub Values_MoveBetweenControlsAndTheCommandsOfEachParameterSet()
         Dim product As Product = SelectProduct("SB-200", 1, 0)

@@ -42,6 +42,13 @@ Public Module Shipped
         Return result
     End Function
 
+    ''' <summary>
+    ''' Copies of the data of every command of the product, in its order.
+    ''' </summary>
+    Public Function DataOf(ByVal product As Product) As Byte()()
+        Return product.Select(Function(c) DirectCast(c.Data.Clone(), Byte())).ToArray()
+    End Function
+
     Public Function SelectProduct(ByVal name As String, ByVal major As Integer, ByVal minor As Integer) As Product
         Manager().SelectProduct(name, New Version(major, minor))
         Return ProductManager.Instance.CurrentProduct
