@@ -99,7 +99,7 @@ Public Class MainForm
 
     Private Sub cboParamSet_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles cboParamSet.SelectedIndexChanged
         Dim current As Product = manager.CurrentProduct
-        If cboParamSet.SelectedIndex = current.CurrentParameterSet Then Return
+        If cboParamSet.SelectedIndex < 0 OrElse cboParamSet.SelectedIndex = current.CurrentParameterSet Then Return
         If StoreValues() Then
             current.CurrentParameterSet = cboParamSet.SelectedIndex
             ShowValues()
