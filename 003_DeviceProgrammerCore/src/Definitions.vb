@@ -409,11 +409,11 @@ Public NotInheritable Class ProductManager
         If Not String.IsNullOrEmpty(cmd.Code) Then
           Try
             ' cmd.Code names a type that replaces the command type and must implement
-            ' ICommandDescriptor. If the name does not resolve, cmdType becomes Nothing and
-            ' CreateInstance throws. The descriptor then stays Nothing and the builder below
-            ' creates the type.
-            cmdType = Type.GetType(cmd.Code)
-            descriptor = DirectCast(Activator.CreateInstance(cmdType), ICommandDescriptor)
+            ' ICommandDescriptor. If the name does not resolve, CreateInstance throws. The
+            ' descriptor then stays Nothing and cmdType keeps the type found above, or the builder
+            ' below creates it.
+            descriptor = DirectCast(Activator.CreateInstance(Type.GetType(cmd.Code)), ICommandDescriptor)
+            cmdType = descriptor.GetType()
           Catch ex As Exception
             descriptor = Nothing
           End Try
@@ -595,9 +595,9 @@ Namespace Updaters
     Public Overrides Sub UpdateCommand(ByVal cmd As Command, ByVal ctl As System.Windows.Forms.Control)
       CheckCommandType(cmd)
       Dim ctrl = CheckControlType(ctl)
-      If _scale <> 1 Then
-        ' A scale of exactly 1 bypasses scaling. Any other scale, 0 included, divides the entry by
-        ' 10^scale. For example, scale 2 turns "300" into 3, and UpdateControl shows 3 as "300".
+      If _scale <> 0 Then
+        ' Scale 0 stores the entry as it is. Any other scale divides the entry by 10^scale. For
+        ' example, scale 2 turns "300" into 3, and UpdateControl shows 3 as "300".
         Me.UpdatedProperty.SetValue(cmd, Convert.ChangeType(Single.Parse(ctrl.Text) / Math.Pow(10.0, _scale), UpdatedProperty.PropertyType), Nothing)
       Else
         ' ULong.Parse rejects negative and empty text. ChangeType throws OverflowException when
@@ -609,7 +609,7 @@ Namespace Updaters
     Public Overrides Sub UpdateControl(ByVal cmd As Command, ByVal ctl As System.Windows.Forms.Control)
       CheckCommandType(cmd)
       Dim ctrl = CheckControlType(ctl)
-      If _scale <> 1 Then
+      If _scale <> 0 Then
         ctrl.Text = (CULng(UpdatedProperty.GetValue(cmd, Nothing)) * Math.Pow(10.0, _scale)).ToString()
       Else
         ctrl.Text = UpdatedProperty.GetValue(cmd, Nothing).ToString()

@@ -41,10 +41,16 @@ Public Class FileFormatException
     End Sub
 
     ''' <summary>
-    ''' Used by runtime serialization to rebuild the exception through the base constructor.
+    ''' Used by runtime serialization to rebuild the exception and its file name.
     ''' </summary>
     Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
         MyBase.New(info, context)
+        Me._fileName = info.GetString("FileName")
+    End Sub
+
+    Public Overrides Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+        MyBase.GetObjectData(info, context)
+        info.AddValue("FileName", Me._fileName)
     End Sub
 
 #End Region

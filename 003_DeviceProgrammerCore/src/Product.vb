@@ -61,14 +61,14 @@ Public Class Product
 			paramSets([set]) = coms
 		Next [set]
 
+		' Secondary commands are always tagged with parameter set 0. This assignment also
+		' leaves CurrentParameterSet at 0 once construction finishes.
+		Me.paramSet = 0
 		' An empty array rather than Nothing lets the counts, SaveOne and the enumerator use
 		' Length without null checks.
 		If secondaryCommands Is Nothing Then
 			Me.secondaryCommands = CType(Array.CreateInstance(GetType(Command), 0), Command())
 		Else
-			' Secondary commands are always tagged with parameter set 0. This assignment also
-			' leaves CurrentParameterSet at 0 once construction finishes.
-			Me.paramSet = 0
 			Me.secondaryCommands = Array.ConvertAll(Of Type, Command)(secondaryCommands, _
 			   New Converter(Of Type, Command)(AddressOf CreateCommand))
 		End If
@@ -526,7 +526,7 @@ Public Class Product
 	''' <remarks>If the directory structure to the given <paramref name="fileName"/> does not exist
 	''' already, it will automatically be created.</remarks>
 	Public Sub Save(ByVal fileName As String)
-		If Not Directory.Exists(Path.GetDirectoryName(fileName)) Then
+		If Path.GetDirectoryName(fileName) <> String.Empty AndAlso Not Directory.Exists(Path.GetDirectoryName(fileName)) Then
 			Directory.CreateDirectory(Path.GetDirectoryName(fileName))
 		End If
 

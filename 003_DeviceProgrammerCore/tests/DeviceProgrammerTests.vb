@@ -54,7 +54,9 @@ Public Class DeviceProgrammerTests
     Public Sub FindDevice_WithNothingAnswering_ReportsATimeout()
         Using silent As New DevicePorts(False)
             programmer.Port = silent.Port
-            Assert.IsType(Of TimeoutException)(Find().Error)
+            Dim found As InquiryCompletedEventArgs = Find()
+            Assert.IsType(Of TimeoutException)(found.Error)
+            Assert.Equal(New DeviceInfo().GetHashCode(), found.DeviceInfo.GetHashCode())
         End Using
     End Sub
 
@@ -119,6 +121,18 @@ Public Class DeviceProgrammerTests
         Assert.True(cancelled.Cancelled)
         Assert.False(again.Cancelled)
         Assert.Null(again.Error)
+
+        Using silent As New DevicePorts(False)
+            programmer.Port = silent.Port
+            Dim canceller As New Thread(Sub()
+                                            Thread.Sleep(300)
+                                            programmer.CancelOperation()
+                                        End Sub)
+            canceller.Start()
+            Assert.True(Find().Cancelled)
+        End Using
+        programmer.Port = ports.Port
+        Assert.Null(Find().Error)
     End Sub
 
     <Fact>

@@ -15,6 +15,10 @@ Public Class FramingTests
         bytes(7) = &H19
         Assert.False(ChecksumHelper.ValidateChecksum(bytes))
         Assert.Throws(Of ArgumentException)(Function() New Packet(bytes))
+
+        Dim added() As Byte = {&H10, &H20, 0}
+        ChecksumHelper.FillChecksum(added, ChecksumHelper.ChecksumMode.StraightAdd)
+        Assert.True(ChecksumHelper.ValidateChecksum(added, ChecksumHelper.ChecksumMode.StraightAdd))
     End Sub
 
     <Fact>

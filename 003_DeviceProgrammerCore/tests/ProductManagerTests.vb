@@ -51,6 +51,15 @@ Public Class ProductManagerTests
     End Sub
 
     <Fact>
+    Public Sub SelectProduct_Again_WithACodeTypeThatDoesNotResolve_ReusesTheBuiltCommand()
+        LoadLevelProduct("Coded", "code = Missing.LevelCommand, Missing", "data = { name: Level, type: Byte; }")
+
+        Dim built As Type = SelectProduct("Coded", 1, 0).First().GetType()
+
+        Assert.Same(built, SelectProduct("Coded", 1, 0).First().GetType())
+    End Sub
+
+    <Fact>
     Public Sub SelectProduct_RejectsAnUnknownNameVersionOrId()
         Dim pm As ProductManager = Manager()
 

@@ -56,6 +56,20 @@ Public Class ProductTests
     End Sub
 
     <Fact>
+    Public Sub ByteValues_WithScaleOne_ShowTenTimesTheStoredValue()
+        LoadLevelProduct("Scaled", "data = { name: Level, type: Byte, max: 100, scale: 1; }")
+        Dim product As Product = SelectProduct("Scaled", 1, 0)
+        Dim level As Control = pm.PrimaryInputControls(0)
+
+        level.Text = "300"
+        product.UpdateCommands(pm.PrimaryInputControls)
+        Assert.Equal(30, Cmd(product, 0).Level)
+        level.Text = ""
+        product.UpdateControls(pm.PrimaryInputControls)
+        Assert.Equal("300", level.Text)
+    End Sub
+
+    <Fact>
     Public Sub ValidateControl_RejectsValuesOutOfRangeOrOfTheWrongKind()
         Dim product As Product = SelectProduct("SB-200", 1, 0)
         Dim gain As Control = pm.PrimaryInputControls(0)

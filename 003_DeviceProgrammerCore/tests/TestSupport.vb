@@ -53,6 +53,15 @@ Public Module Shipped
         Manager().SelectProduct(name, New Version(major, minor))
         Return ProductManager.Instance.CurrentProduct
     End Function
+
+    ''' <summary>
+    ''' Loads a product file of the given name that holds one command, Level, with the given keys.
+    ''' </summary>
+    Public Sub LoadLevelProduct(ByVal name As String, ByVal ParamArray keys() As String)
+        Dim fileName As String = Path.Combine(Path.GetTempPath(), name & ".pcl")
+        File.WriteAllLines(fileName, {"[Level]", "type = ReadWrite", "read = 0x30"}.Concat(keys))
+        Manager().LoadProduct(fileName)
+    End Sub
 End Module
 
 ''' <summary>

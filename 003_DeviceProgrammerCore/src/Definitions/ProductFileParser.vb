@@ -177,10 +177,9 @@ Namespace Definitions
 
                 Dim nextIndex As Integer
                 ' A command's values are the name = value matches after its header and before the
-                ' next header anywhere in the file. For the last header, the limit is endIndex
-                ' instead.
+                ' next header, or before endIndex where that comes first.
                 If m + 1 < nameMatches.Count Then
-                    nextIndex = nameMatches(m + 1).Index
+                    nextIndex = Math.Min(nameMatches(m + 1).Index, endIndex)
                 Else
                     nextIndex = endIndex
                 End If

@@ -60,14 +60,13 @@ Namespace DeviceIO
         Public Overloads Shared Function ValidateChecksum(ByVal buffer() As Byte, ByVal mode As ChecksumMode) As Boolean
             If buffer Is Nothing Then Throw New ArgumentNullException("buffer")
             Dim acc As Integer
-            For i As Integer = 0 To buffer.Length - 1
+            For i As Integer = 0 To buffer.Length - 2
                 acc += buffer(i)
             Next
-            ' The sum includes the stored checksum byte. After a two's complement fill the whole
-            ' buffer sums to a multiple of 256, so the result is 0. For example, 0x10, 0x20 is
-            ' filled with 0xD0, the total is 0x100, and that gives 0. In StraightAdd mode the
-            ' check passes only when the low byte of the full sum is 0.
-            Return MakeChecksum(acc, mode) = 0
+            ' As in FillChecksum, the sum leaves out the last byte, which must equal the checksum
+            ' of the rest in either mode. For example, 0x10, 0x20 is filled with 0xD0 in two's
+            ' complement mode and with 0x30 in StraightAdd mode.
+            Return MakeChecksum(acc, mode) = buffer(buffer.Length - 1)
         End Function
 
         Public Enum ChecksumMode

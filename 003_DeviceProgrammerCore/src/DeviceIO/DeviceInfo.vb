@@ -91,14 +91,17 @@ Namespace DeviceIO
             ' byte 3: product ID ^ device ID byte 4
 
             Dim u As IntUnion
+            ' An id that is Nothing or short, as the property may leave it, is padded the way the
+            ' constructor pads it; Equals takes Nothing and the empty id as the same.
+            Dim id As String = If(DeviceId, String.Empty).PadLeft(DeviceId_Length, " "c)
 
             ' Each of the first four id characters supplies one byte, and three of them are XOR'd
             ' with a version or product byte. For id "AB12", major 1, minor 0 and product 3 the
             ' bytes are 65, 66 Xor 1 = 67, 49 Xor 0 = 49 and 50 Xor 3 = 49.
-            u.HighByte = Convert.ToByte(DeviceId(0))
-            u.HighMidByte = CByte(MajorVersion Xor Convert.ToByte(DeviceId(1)))
-            u.LowMidByte = CByte(MinorVersion Xor Convert.ToByte(DeviceId(2)))
-            u.LowByte = CByte(ProductId Xor Convert.ToByte(DeviceId(3)))
+            u.HighByte = Convert.ToByte(id(0))
+            u.HighMidByte = CByte(MajorVersion Xor Convert.ToByte(id(1)))
+            u.LowMidByte = CByte(MinorVersion Xor Convert.ToByte(id(2)))
+            u.LowByte = CByte(ProductId Xor Convert.ToByte(id(3)))
 
             Return u.IntValue
         End Function

@@ -149,6 +149,8 @@ Namespace DeviceIO
             End If
 
             SyncLock Me.sp
+                ' A cancelled operation sends nothing, so its closed port stays closed.
+                If Me.IsCancelled Then Return
                 Me.EnsurePortOpen()
                 Me.sp.Write(bytes, 0, bytes.Length)
             End SyncLock

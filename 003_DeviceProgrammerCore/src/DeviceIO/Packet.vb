@@ -209,7 +209,8 @@ Namespace DeviceIO
         End Function
 
         Public Overrides Function GetHashCode() As Integer
-            Return MyBase.GetHashCode()
+            ' Built from the fields Equals compares; the checksum stands for the data.
+            Return (CInt(Me._rack) << 24) Or (CInt(Me._channel) << 16) Or (CInt(Me._command) << 8) Or Me.Checksum
         End Function
 #End Region
 
