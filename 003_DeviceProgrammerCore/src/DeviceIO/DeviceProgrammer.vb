@@ -149,7 +149,8 @@ Namespace DeviceIO
             End If
 
             SyncLock Me.sp
-                ' A cancelled operation sends nothing, so its closed port stays closed.
+                ' A cancelled operation sends nothing, so its closed port stays closed. The check
+                ' is made under the lock that CancelOperation closes the port under.
                 If Me.IsCancelled Then Return
                 Me.EnsurePortOpen()
                 Me.sp.Write(bytes, 0, bytes.Length)
@@ -198,9 +199,10 @@ Namespace DeviceIO
                     End SyncLock
                 End If
 
-                If Not valid AndAlso Not Me.IsCancelled Then
+                If Not valid Then
                     tries += 1
                     SyncLock Me.sp
+                        If Me.IsCancelled Then Exit While
                         Me.EnsurePortOpen()
                         Me.sp.Write(bytes, 0, bytes.Length)
                     End SyncLock
