@@ -7,10 +7,6 @@ Namespace DeviceIO
     Public NotInheritable Class Packet
 
 #Region "Public Constants"
-        ''' <summary>
-        ''' The parsing constructor, Checksum and GetBytes write the literal &amp;HA0 rather than
-        ''' this constant, so the two must be kept equal.
-        ''' </summary>
         Public Const Header As Byte = &HA0
 #End Region
 
@@ -38,7 +34,7 @@ Namespace DeviceIO
                 Throw New ArgumentException("A packet must have at least 6 bytes of data.", "buffer")
             End If
 
-            If buffer(0) <> &HA0 Then
+            If buffer(0) <> Header Then
                 Throw New ArgumentException("Invalid header byte", "buffer")
             ElseIf buffer(1) <> buffer.Length Then
                 Throw New ArgumentException("Invalid length", "buffer")
@@ -82,11 +78,11 @@ Namespace DeviceIO
                 Me._length = value
 
                 If Me._data Is Nothing Then
-                    Me._data = DirectCast(Array.CreateInstance(GetType(Byte), Me._length - minLength), Byte())
+                    Me._data = New Byte(Me._length - minLength - 1) {}
                 Else
                     Dim oldData As Byte() = Me._data
 
-                    Me._data = DirectCast(Array.CreateInstance(GetType(Byte), Me._length - minLength), Byte())
+                    Me._data = New Byte(Me._length - minLength - 1) {}
                     Array.Copy(oldData, Me._data, Math.Min(Me._data.Length, oldData.Length))
                 End If
             End Set
@@ -154,7 +150,7 @@ Namespace DeviceIO
             Get
                 ' Adds up every frame byte except the checksum in an Integer, then lets
                 ' ChecksumHelper.MakeChecksum reduce the sum to one byte.
-                Dim sum As Integer = &HA0 + Me._length + Me._rack + Me._channel + Me._command
+                Dim sum As Integer = CInt(Header) + Me._length + Me._rack + Me._channel + Me._command
 
                 If Me._data IsNot Nothing Then
                     For i As Integer = 0 To Me._data.Length - 1
@@ -171,7 +167,7 @@ Namespace DeviceIO
         Public Function GetBytes() As Byte()
             Dim data As Byte() = New Byte(Me._length - 1) {}
 
-            data(0) = &HA0
+            data(0) = Header
             data(1) = Me._length
             data(2) = Me._rack
             data(3) = Me._channel
