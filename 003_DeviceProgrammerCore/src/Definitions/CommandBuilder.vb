@@ -86,7 +86,7 @@ Namespace Definitions
                 If p.Type = ParamType.Byte AndAlso p.Values IsNot Nothing AndAlso p.Values.Length > 0 Then
                     p.PropertyType = CreateEnum(enumPrefix, p)
                 End If
-                Dim prop As PropertyBuilder = CreateParameterProperty(p, index)
+                CreateParameterProperty(p, index)
                 index += p.Length
             Next
 
@@ -304,10 +304,8 @@ Namespace Definitions
         Private Sub MakeByteSetMethod(ByVal param As ParamDef, ByVal gen As ILGenerator, ByVal index As Integer)
             ' Add boundaries check.
             If param.Minimum > 0 OrElse param.Maximum > 0 Then
-                ' The label names do not match their use. "satisfied" leads to the throw and
-                ' "unsat" skips it.
-                Dim satisfied As Label = gen.DefineLabel
-                Dim unsat As Label = gen.DefineLabel
+                Dim outOfRange As Label = gen.DefineLabel
+                Dim inRange As Label = gen.DefineLabel
                 ' A bound of zero counts as no bound on that side. A minimum or maximum of exactly
                 ' zero is never checked.
                 If param.Minimum > 0 Then
@@ -315,20 +313,20 @@ Namespace Definitions
                     gen.Emit(OpCodes.Ldc_I4, param.Minimum)
                     ' A value below Minimum jumps to the throw. This is a signed comparison
                     ' against the loaded argument.
-                    gen.Emit(OpCodes.Blt, satisfied)
+                    gen.Emit(OpCodes.Blt, outOfRange)
                 End If
                 If param.Maximum > 0 Then
                     gen.Emit(OpCodes.Ldarg_1)
                     gen.Emit(OpCodes.Ldc_I4, param.Maximum)
                     ' A value at or below Maximum skips the throw. A value above it falls through
                     ' into the throw.
-                    gen.Emit(OpCodes.Ble, unsat)
+                    gen.Emit(OpCodes.Ble, inRange)
                 Else
                     ' With only a minimum set, any value that is not below it skips the throw.
-                    gen.Emit(OpCodes.Br, unsat)
+                    gen.Emit(OpCodes.Br, inRange)
                 End If
 
-                gen.MarkLabel(satisfied)
+                gen.MarkLabel(outOfRange)
 
                 ' This is the paramName argument of ArgumentOutOfRangeException(String, String).
                 ' The message follows it.
@@ -359,7 +357,7 @@ Namespace Definitions
                 gen.Emit(OpCodes.Newobj, GetType(ArgumentOutOfRangeException).GetConstructor(New Type() {GetType(String), GetType(String)}))
                 gen.Emit(OpCodes.Throw)
 
-                gen.MarkLabel(unsat)
+                gen.MarkLabel(inRange)
             End If
 
             ' Stack for the setters: instance, value, offset, and for lengths 2 and 4 the order
