@@ -8,7 +8,7 @@ Namespace DeviceIO
         Inherits Command
 
         Public Sub New()
-            MyBase.New(DeviceInquiryCommand.CMD_CODE)
+            MyBase.New(DeviceInquiryCommand.DATA_LENGTH)
         End Sub
 
 #Region "Command Read/Write Overrides"
@@ -99,7 +99,7 @@ Namespace DeviceIO
 #End Region
 
 #Region "Private Constants"
-        Private Const CMD_CODE As Byte = 5
+        Private Const DATA_LENGTH As Byte = 5
 #End Region
 
     End Class
