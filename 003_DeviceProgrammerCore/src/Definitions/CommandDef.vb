@@ -212,9 +212,7 @@ Namespace Definitions
             If obj Is Nothing Then Return False
             Dim other As CommandDef = TryCast(obj, CommandDef)
             If other IsNot Nothing Then Return Equals(other)
-            ' baseEquals is never assigned, so any object that is not a CommandDef compares as
-            ' False.
-            Dim baseEquals As Boolean : Return baseEquals
+            Return False
         End Function
         Public Overrides Function GetHashCode() As Integer
             ' The same four bytes that Equals compares are combined here, so commands that are
