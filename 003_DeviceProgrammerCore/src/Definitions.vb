@@ -42,16 +42,16 @@ Public NotInheritable Class ProductManager
   ''' </summary>
   Private Sub New()
     'Use the current app domain to generate an assembly with a known name.
-    Dim testAssembly As Reflection.Emit.AssemblyBuilder
+    Dim commandAssembly As Reflection.Emit.AssemblyBuilder
     Dim asmName As New Reflection.AssemblyName("DynamicCommands")
     asmName.Version = New Version(1, 0, 0, 0)
     ' Run access keeps the generated types in memory only.
-    testAssembly = AppDomain.CurrentDomain.DefineDynamicAssembly(asmName, Reflection.Emit.AssemblyBuilderAccess.Run)
+    commandAssembly = AppDomain.CurrentDomain.DefineDynamicAssembly(asmName, Reflection.Emit.AssemblyBuilderAccess.Run)
     'Create a module to hold new types.
-    mb = testAssembly.DefineDynamicModule("Commands")
-    'Store the assembly qualifier for the testAssembly so we do not have
+    mb = commandAssembly.DefineDynamicModule("Commands")
+    'Store the assembly qualifier for the commandAssembly so we do not have
     'to generate it over and over again.
-    aqName = ", " & testAssembly.FullName
+    aqName = ", " & commandAssembly.FullName
   End Sub
 
   ''' <summary>
@@ -398,7 +398,7 @@ Public NotInheritable Class ProductManager
         Dim typeName As String = "Commands." & name & "." & cmd.Name
         ' Types already built into the dynamic module are reused. The lookup first tries the
         ' assembly-qualified name, then the module itself. Only when both miss is a new type
-        ' built at 399.
+        ' built below.
         Dim cmdType As Type = Type.GetType(typeName & aqName)
         If cmdType Is Nothing Then
           cmdType = mb.GetType(typeName)
@@ -455,8 +455,8 @@ Public NotInheritable Class ProductManager
         End If
 
         ' ctlIx pairs each updated data entry with the control at the same position in ctl. It
-        ' advances only after an updater is added, so entries that are hidden or skipped at 459
-        ' do not consume a control.
+        ' advances only after an updater is added, so entries that are hidden or skipped do not
+        ' consume a control.
         Dim ctlIx As Integer = 0
         For Each dataDef In cmd.Data
           If Not dataDef.Visible Then
