@@ -49,13 +49,13 @@ Public Class Product
 		Dim tmpPrimaryUpdaters As New List(Of IPropertyUpdater)()
 
 		' Create the commands
-		paramSets = CType(Array.CreateInstance(GetType(Command()), numberOfSets), Command()())
+		paramSets = New Command(numberOfSets - 1)() {}
 		Dim [set] As Integer
 		For [set] = 0 To paramSets.Length - 1
 			' CreateCommand is passed to ConvertAll as a converter and cannot take the set
 			' number as an argument, so it reads this field. It must be set before each set's
 			' commands are created.
-			Me.paramSet = CType([set], Byte)
+			Me.paramSet = [set]
 			Dim coms As Command() = Array.ConvertAll(Of Type, Command)(commands, _
 			 New Converter(Of Type, Command)(AddressOf CreateCommand))
 			paramSets([set]) = coms
@@ -67,51 +67,51 @@ Public Class Product
 		' An empty array rather than Nothing lets the counts, SaveOne and the enumerator use
 		' Length without null checks.
 		If secondaryCommands Is Nothing Then
-			Me.secondaryCommands = CType(Array.CreateInstance(GetType(Command), 0), Command())
+			Me.secondaryCommands = New Command() {}
 		Else
 			Me.secondaryCommands = Array.ConvertAll(Of Type, Command)(secondaryCommands, _
 			   New Converter(Of Type, Command)(AddressOf CreateCommand))
 		End If
 
 		' Link each control to the correct Command and PropertyUpdater
-		Dim ctrlli As ControlUpdaterInfo
-		Dim ctli As Integer
-		For [set] = 0 To updaters.Length - 1
-			ctrlli = updaters([set])
+		Dim info As ControlUpdaterInfo
+		Dim commandIndex As Integer
+		For index As Integer = 0 To updaters.Length - 1
+			info = updaters(index)
 
-			If ctrlli Is Nothing Then
+			If info Is Nothing Then
 				Throw New ArgumentNullException("updaters", "One of the elements in the updaters array is a null reference.")
-			ElseIf ctrlli.Control Is Nothing Then
+			ElseIf info.Control Is Nothing Then
 				' An entry without a control is skipped entirely. Its updater gets no command
 				' index and no place in primaryUpdaters, so AssociateWithUpdaters expects
 				' fewer controls.
 				Continue For
 			End If
-			If ctrlli.Updater Is Nothing Then
+			If info.Updater Is Nothing Then
 				Throw New ArgumentNullException("updaters", "One of the elements in the updaters array contains a null reference.")
 			End If
 
 			' Dictionary.Add throws ArgumentException if the same control appears twice.
-			Me.updaters.Add(ctrlli.Control, ctrlli.Updater)
+			Me.updaters.Add(info.Control, info.Updater)
 
-			ctli = Array.IndexOf(Of Type)(commands, ctrlli.CommandType)
-			If ctli >= 0 Then
+			commandIndex = Array.IndexOf(Of Type)(commands, info.CommandType)
+			If commandIndex >= 0 Then
 				' Reusing one updater instance for two entries makes this Add throw. An
 				' updater whose CommandType is in neither list stays linked to its control but
 				' has no command, so GetCommand throws for it.
-				Me.commandIndices.Add(ctrlli.Updater, ctli)
-				tmpPrimaryUpdaters.Add(ctrlli.Updater)
+				Me.commandIndices.Add(info.Updater, commandIndex)
+				tmpPrimaryUpdaters.Add(info.Updater)
 			ElseIf secondaryCommands IsNot Nothing Then
-				ctli = Array.IndexOf(Of Type)(secondaryCommands, ctrlli.CommandType)
-				If ctli >= 0 Then
+				commandIndex = Array.IndexOf(Of Type)(secondaryCommands, info.CommandType)
+				If commandIndex >= 0 Then
 					' Secondary indices are stored negated and shifted by one so that they
 					' never collide with primary index 0. For example, secondary index 0 is
 					' stored as -1 and index 2 as -3. GetCommand reverses this with
 					' Math.Abs(ci) - 1.
-					Me.commandIndices.Add(ctrlli.Updater, -1 * ctli - 1)
+					Me.commandIndices.Add(info.Updater, -1 * commandIndex - 1)
 				End If
 			End If
-		Next [set]
+		Next index
 
 		' Order follows the updaters array, primary commands only. AssociateWithUpdaters pairs
 		' controls with this array by position.
@@ -712,17 +712,17 @@ Public Class Product
 		Dim cmd As Integer
 		' Create new data sets and save the original data so that if there is a failure to load, 
 		' the original data will be restored
-		Dim setsBackup As Command()() = CType(Array.CreateInstance(GetType(Command()), paramSets.Length), Command()())
+		Dim setsBackup As Command()() = New Command(paramSets.Length - 1)() {}
 		Dim secondaryBackup As Command() = Nothing
 		For [set] As Integer = 0 To paramSets.Length - 1
-			setsBackup([set]) = CType(Array.CreateInstance(GetType(Command), paramSets([set]).Length), Command())
+			setsBackup([set]) = New Command(paramSets([set]).Length - 1) {}
 			For setCmd As Integer = 0 To paramSets([set]).Length - 1
 				setsBackup([set])(setCmd) = CType(paramSets([set])(setCmd).Clone(), Command)
 			Next setCmd
 		Next [set]
 
 		If secondaryCommands IsNot Nothing AndAlso secondaryCommands.Length > 0 Then
-			secondaryBackup = CType(Array.CreateInstance(GetType(Command), secondaryCommands.Length), Command())
+			secondaryBackup = New Command(secondaryCommands.Length - 1) {}
 			For seccmd As Integer = 0 To secondaryCommands.Length - 1
 				secondaryBackup(seccmd) = CType(secondaryCommands(seccmd).Clone(), Command)
 			Next seccmd
