@@ -230,9 +230,9 @@ Public Class ValidatorTextBox
 
     Protected Overrides Sub OnKeyPress(ByVal e As System.Windows.Forms.KeyPressEventArgs)
         If keyPressHandler IsNot Nothing Then keyPressHandler(e)
-        ' Backspace (code 8) is re-allowed after the filter, because every filter here rejects
-        ' control characters and the user must still be able to delete.
-        If e.KeyChar = Convert.ToChar(CByte(8)) Then e.Handled = False
+        ' Backspace is re-allowed after the filter, because every filter here rejects control
+        ' characters and the user must still be able to delete.
+        If e.KeyChar = ControlChars.Back Then e.Handled = False
         MyBase.OnKeyPress(e)
     End Sub
 
