@@ -584,7 +584,7 @@ Namespace DeviceIO
             ' from bytes 2 and 5.
             If (Not e.Cancelled) AndAlso (e.Error Is Nothing) Then
                 ProductManager.Instance.LastProductId = e.DeviceInfo.ProductId
-                ProductManager.Instance.SetLastProductVersionToMin(New Version(CInt(e.DeviceInfo.MajorVersion), CInt(e.DeviceInfo.MinorVersion)))
+                ProductManager.Instance.SetLastProductVersionToMin(New Version(e.DeviceInfo.MajorVersion, e.DeviceInfo.MinorVersion))
             End If
             RaiseEvent InquiryCompleted(Me, e)
         End Sub
