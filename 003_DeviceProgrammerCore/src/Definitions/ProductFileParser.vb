@@ -157,7 +157,6 @@ Namespace Definitions
         Private Shared Function CreateCommands(ByVal nameMatches As MatchCollection, ByVal propertyMatches As MatchCollection, ByVal startIndex As Integer, ByVal endIndex As Integer) As CommandDef()
             Dim toRet As New List(Of CommandDef)
             Dim name As Match
-            Dim nameEndIndex As Integer
             Dim properties As List(Of Match)
             For m As Integer = 0 To nameMatches.Count - 1
                 name = nameMatches(m)
@@ -165,11 +164,6 @@ Namespace Definitions
                     Continue For
                 ElseIf name.Index >= endIndex Then
                     Exit For
-                End If
-                If m + 1 < nameMatches.Count Then
-                    nameEndIndex = nameMatches(m + 1).Index
-                Else
-                    nameEndIndex = endIndex
                 End If
                 Dim nameVal As String = name.Groups(1).Value.Trim()
                 'Get command details here
